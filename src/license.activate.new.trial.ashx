@@ -1,0 +1,1 @@
+<%@ WebHandler Language="VB" Class="license_activate_new_trial" %>

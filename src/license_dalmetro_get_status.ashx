@@ -1,0 +1,1 @@
+<%@ WebHandler Language="VB" Class="license_dalmetro_get_status" %>
