@@ -68,7 +68,7 @@ Public Class LicensingTests
 
     <Fact>
     Public Sub RegisterAlternativeBrandOnMovedPhone()
-        Dim lines = Apr(Ask("license_register_dalmetro", "schemeGUID=" & BrandScheme & "&LicID=old" & Guid.NewGuid().ToString("N") & "&BrandID=151"))
+        Dim lines = Apr(Ask("license_register_dalmetro", NewPhone(BrandScheme) & "&BrandID=151"))
         Dim moved = NewPhone(BrandScheme) & "&LicID_Left=" & lines("\License\LicID")
         Dim answer = Ask("license_register_phone", moved & Data(lines("\License\CustomerNumber"), lines("\License\LicenseKey")))
         Assert.Equal("COPY_PASTE_LICENSE_1_2_GEN_SUCCESS", answer("ResponseStatusString"))
