@@ -32,7 +32,7 @@ Namespace HelpersLicensing_2015
         ''' A demo APR: the scheme's parameters, the customer number and key given and autoprovURL;
         ''' errorText and no APR for a scheme without parameters.
         ''' </summary>
-        Public Sub GenarateDemoAPR(appPath As String, customerNumber As String, licenseKey As String, brandID As Integer, schemeGUID As String, autoprovURL As String, schemeParams As List(Of HelpersAutoprov.PhoneParams.AprParam), ByRef apr As Byte(), ByRef errorText As String)
+        Public Sub GenerateDemoAPR(appPath As String, customerNumber As String, licenseKey As String, brandID As Integer, schemeGUID As String, autoprovURL As String, schemeParams As List(Of HelpersAutoprov.PhoneParams.AprParam), ByRef apr As Byte(), ByRef errorText As String)
             If schemeParams.Count = 0 Then
                 errorText = "Unknown scheme: " & schemeGUID
                 Return
@@ -54,7 +54,7 @@ Namespace HelpersLicensing_2015
         ''' A new 20-character key, not yet saved: T for a trial, B for a brand, else K; the date; 13 random characters.
         ''' </summary>
         Public Function GenerateLicenseKey(isBrand As Boolean, [date] As DateTime, isTrial As Boolean) As String
-            Return If(isTrial, "T", If(isBrand, "B", "K")) & [date].ToString("yyMMdd") & HelpersObnorelPublic.Common.GetRandomString(13, HelpersObnorelPublic.Enums.RamdomType.ALPHA_NUMERIC_AZ)
+            Return If(isTrial, "T", If(isBrand, "B", "K")) & [date].ToString("yyMMdd") & HelpersObnorelPublic.Common.GetRandomString(13, HelpersObnorelPublic.Enums.RandomType.ALPHA_NUMERIC_AZ)
         End Function
 
         ''' <summary>

@@ -1,7 +1,7 @@
 Namespace HelpersObnorelPublic
 
     Namespace Enums
-        Public Enum RamdomType
+        Public Enum RandomType
             ALPHA_NUMERIC_AZ
         End Enum
     End Namespace
@@ -23,7 +23,7 @@ Namespace HelpersObnorelPublic
         ''' <summary>
         ''' Random characters A-Z and 0-9.
         ''' </summary>
-        Public Shared Function GetRandomString(length As Integer, type As Enums.RamdomType) As String
+        Public Shared Function GetRandomString(length As Integer, type As Enums.RandomType) As String
             Const chars As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789"
             Dim result As New Text.StringBuilder
             SyncLock _random

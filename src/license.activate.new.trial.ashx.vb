@@ -52,7 +52,7 @@ Public Class license_activate_new_trial
 
             ' Gives "TRIAL_", then ten digits of local time and four random characters, 20
             ' characters in all.
-            Dim _getrandomstring As String = String.Format("TRIAL_{0:yyMMddHHmm}{1}", Now(), Common.GetRandomString(4, HelpersObnorelPublic.Enums.RamdomType.ALPHA_NUMERIC_AZ))
+            Dim _getrandomstring As String = String.Format("TRIAL_{0:yyMMddHHmm}{1}", Now(), Common.GetRandomString(4, HelpersObnorelPublic.Enums.RandomType.ALPHA_NUMERIC_AZ))
 
 
             ' The one generated string fills every name field, and the email stays empty.

@@ -39,7 +39,7 @@ Public Class license_reset_lite
 
 
         ' The outcome is judged afterwards from _APR and _errorMessage.
-        HelpersLicensing_2015.GenarateDemoAPR(context.Request.PhysicalApplicationPath, "", "", _params.BrandID, _params.scheme.GUID, xLic.autoprovURL, _params.schemeParams, _APR, _errorMessage)
+        HelpersLicensing_2015.GenerateDemoAPR(context.Request.PhysicalApplicationPath, "", "", _params.BrandID, _params.scheme.GUID, xLic.autoprovURL, _params.schemeParams, _APR, _errorMessage)
 
         ' Success needs both an empty error and a non-empty record. Either alone leaves the status
         ' at 0.

@@ -24,7 +24,7 @@ Public Class license_generate_demo
         End If
 
 
-        HelpersLicensing_2015.GenarateDemoAPR(context.Request.PhysicalApplicationPath, requestObj.CustomerNumber, requestObj.LicenseKey, requestUrl.BrandID, requestUrl.scheme.GUID, lic.autoprovURL, requestUrl.schemeParams, apr, errTxt)
+        HelpersLicensing_2015.GenerateDemoAPR(context.Request.PhysicalApplicationPath, requestObj.CustomerNumber, requestObj.LicenseKey, requestUrl.BrandID, requestUrl.scheme.GUID, lic.autoprovURL, requestUrl.schemeParams, apr, errTxt)
         If errTxt = "" And apr IsNot Nothing Then
             If apr.Length > 0 Then
                 doAction.UnregisterPhone(requestObj.LicenseKey, requestUrl.LicID, requestUrl.LicID_Left, requestUrl.PreviousLicID)

@@ -33,7 +33,7 @@ Public Class license_unregister_phone
                 requestObj.CustomerNumber = "00000000"
                 requestObj.LicenseKey = "00000000000000000000"
             End If
-            HelpersLicensing_2015.GenarateDemoAPR(context.Request.PhysicalApplicationPath, requestObj.CustomerNumber, requestObj.LicenseKey, requestUrl.BrandID, requestUrl.scheme.GUID, lic.autoprovURL, requestUrl.schemeParams, apr, errTxt)
+            HelpersLicensing_2015.GenerateDemoAPR(context.Request.PhysicalApplicationPath, requestObj.CustomerNumber, requestObj.LicenseKey, requestUrl.BrandID, requestUrl.scheme.GUID, lic.autoprovURL, requestUrl.schemeParams, apr, errTxt)
             If errTxt = "" And apr IsNot Nothing Then
                 If apr.Length > 0 Then
                     response_status = doAction.UnregisterPhone(licenseKey, requestUrl.LicID, requestUrl.LicID_Left, requestUrl.PreviousLicID)
