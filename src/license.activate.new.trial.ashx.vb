@@ -34,12 +34,12 @@ Public Class license_activate_new_trial
 
         Dim _params As New HelpersLicenseForm.RequestUrlParams(HttpContext.Current.Request, 1033)
 
-        Dim _info As New DoAction
+        Dim _doAction As New DoAction
 
 
         ' A phone that already has a brand licence gets no trial: nothing is saved and no
         ' activation record is returned.
-        If _info.HasBrandLicense(_params.scheme.GUID, _params.LicID, _params.LicID_Left, _params.PreviousLicID) Then
+        If _doAction.HasBrandLicense(_params.scheme.GUID, _params.LicID, _params.LicID_Left, _params.PreviousLicID) Then
             _responseStatus = 2281 'Hmm.. odd behaviour. ABORT.
 
             If _params.LicenseKey > "" AndAlso (_params.LicID = _params.PreviousLicID And _params.PreviousLicID <> _params.LicID) Then
@@ -65,7 +65,7 @@ Public Class license_activate_new_trial
             ' Brand IDs 100 to 599 inclusive count as brand.
             Dim _isBrand As Boolean = _params.BrandID >= 100 And _params.BrandID < 600
 
-            Dim newLicense As String = _info.GenerateLicenseKey(_isBrand, Now, True)
+            Dim newLicense As String = _doAction.GenerateLicenseKey(_isBrand, Now, True)
             ' A trial never runs shorter than 7 days: TrialDays 3 gives 7, 30 gives 30.
             Dim expiration As DateTime = Now.AddDays(Math.Max(xLic.Licensing.TrialDays, 7))
 
@@ -73,12 +73,12 @@ Public Class license_activate_new_trial
 
             If _saved Then
 
-                _info.GenerateKeyAPR(newLicense, Now, HelpersAutoprov.Enums.RegUnregReason.NEW_TRIAL__FREE_UNLIMITED, False, _params.LicID, _params.LicID_Left, _params.PreviousLicID, _responseStatus, _APR, _errorMessage)
+                _doAction.GenerateKeyAPR(newLicense, Now, HelpersAutoprov.Enums.RegUnregReason.NEW_TRIAL__FREE_UNLIMITED, False, _params.LicID, _params.LicID_Left, _params.PreviousLicID, _responseStatus, _APR, _errorMessage)
 
                 ' The phone is registered only when an activation record came back without error.
                 ' Otherwise the saved licence is removed again.
                 If _errorMessage = "" And _APR IsNot Nothing AndAlso _APR.Length > 0 Then
-                    _info.RegisterPhone("", newLicense, _params.LicID)
+                    _doAction.RegisterPhone("", newLicense, _params.LicID)
                 Else
                     NinjaLicensing.RemoveLicense(newLicense)
                 End If

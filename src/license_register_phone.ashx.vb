@@ -13,11 +13,11 @@ Public Class license_register_phone
         Dim requestUrl As New HelpersLicenseForm.RequestUrlParams(HttpContext.Current.Request, 1033)
 
         Dim tableNameLicensingMappingApp As String = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.AutoprovSchemeMapping)
-        Dim tableNnameCustomerLicensing As String = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.LicensingImportCustomer)
+        Dim tableNameCustomerLicensing As String = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.LicensingImportCustomer)
 
-        Dim tableNnameAppLicensing As String = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.LicensingImportApp)
+        Dim tableNameAppLicensing As String = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.LicensingImportApp)
 
-        Dim Licensing As New AutoprovLibs.v1.KeysLicense(lic.Licensing.TrialDays, "3800400887653800", tableNameLicensingMappingApp, tableNnameCustomerLicensing, tableNnameAppLicensing)
+        Dim Licensing As New AutoprovLibs.v1.KeysLicense(lic.Licensing.TrialDays, "3800400887653800", tableNameLicensingMappingApp, tableNameCustomerLicensing, tableNameAppLicensing)
         Dim Autoprovisioning As New AutoprovLibs.v1.KeysLicense.Autoprovisioning
         Dim jsonData As String = context.Request.QueryString("data")
         Dim response_status As HelpersAutoprov.Enums.ResponseStatus
@@ -97,8 +97,8 @@ Public Class license_register_phone
 
             apr = Nothing
             Dim errTxt As String = ""
-            Dim dontCheckLicencseCount As Boolean = ("1" = HelpersAutoprov.PhoneParams.GetAprParamValue(requestUrl.schemeParams, "\CompilerValue\DontCheckLicenseCount"))
-            response_status = Autoprovisioning.CheckRegisterPhone(jKey.CustomerNumber, jKey.LicenseKey, requestUrl.LicID, requestUrl.LicID_Left, requestUrl.PreviousLicID, dontCheckLicencseCount)
+            Dim dontCheckLicenseCount As Boolean = ("1" = HelpersAutoprov.PhoneParams.GetAprParamValue(requestUrl.schemeParams, "\CompilerValue\DontCheckLicenseCount"))
+            response_status = Autoprovisioning.CheckRegisterPhone(jKey.CustomerNumber, jKey.LicenseKey, requestUrl.LicID, requestUrl.LicID_Left, requestUrl.PreviousLicID, dontCheckLicenseCount)
             If response_status = HelpersAutoprov.Enums.ResponseStatus.PHONE_NOT_REGISTERED _
             Or response_status = HelpersAutoprov.Enums.ResponseStatus.REGISTERED_ON_DIFFERENT_CLIENT _
             Or response_status = HelpersAutoprov.Enums.ResponseStatus.PHONE_ALREADY_REGISTERED Then
