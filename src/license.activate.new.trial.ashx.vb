@@ -83,7 +83,7 @@ Public Class license_activate_new_trial
                     NinjaLicensing.RemoveLicense(newLicense)
                 End If
             Else
-                _responseStatus = 2307
+                _responseStatus = HelpersAutoprov.Enums.ResponseStatus.CREATION_OF_TEST_LICENSE_FAILED
             End If
 
         End If
