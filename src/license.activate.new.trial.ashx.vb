@@ -24,7 +24,6 @@ Public Class license_activate_new_trial
     Public Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
         Dim _response As New HelpersLicensing_2015.structures.HandlerResponse.ResponseSoftphoneAPI()
 
-        Dim _serializer As New JavaScriptSerializer
         Dim _responseStatus As HelpersAutoprov.Enums.ResponseStatus = 0
         Dim _APR() As Byte = Nothing
         Dim _errorMessage As String = ""

@@ -23,7 +23,6 @@ Public Class license_reset_lite
     Public Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
         Dim _response As New HelpersLicensing_2015.structures.HandlerResponse.ResponseSoftphoneAPI()
 
-        Dim _serializer As New JavaScriptSerializer
         Dim xLic As HelpersAutoprov.XLicense.Lic = CType(HttpContext.Current.Application.Get("AppVarName_License"), HelpersAutoprov.XLicense.Lic)
         Dim _params = New HelpersLicenseForm.RequestUrlParams(HttpContext.Current.Request, 1033)
 

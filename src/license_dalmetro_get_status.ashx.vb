@@ -6,10 +6,8 @@ Public Class license_dalmetro_get_status
 
     Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
         Dim Response As New HelpersLicensing_2015.structures.HandlerResponse.ResponseSoftphoneAPI
-        Dim json As New Web.Script.Serialization.JavaScriptSerializer
         Dim response_status As HelpersAutoprov.Enums.ResponseStatus = Nothing
 
-        Dim lic As HelpersAutoprov.XLicense.Lic = HttpContext.Current.Application("AppVarName_License")
         Dim requestUrl As New HelpersLicenseForm.RequestUrlParams(HttpContext.Current.Request, 1033)
         Dim doAction As New HelpersLicensing_2015.DoAction
 

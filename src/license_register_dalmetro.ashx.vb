@@ -6,7 +6,6 @@ Public Class license_register_dalmetro
 
     Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
         Dim Response As New HelpersLicensing_2015.structures.HandlerResponse.ResponseSoftphoneAPI
-        Dim json As New Web.Script.Serialization.JavaScriptSerializer
         Dim response_status As HelpersAutoprov.Enums.ResponseStatus = Nothing
 
         Dim apr As Byte()

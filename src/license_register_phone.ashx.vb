@@ -64,7 +64,6 @@ Public Class license_register_phone
                 End If
             Else
                 Dim lngBrandID As Integer = -1
-                Dim prmAPRSchema As List(Of HelpersAutoprov.PhoneParams.AprParam) = requestUrl.schemeParams
                 Dim strBrandID As String = HelpersAutoprov.PhoneParams.GetAprParamValue(requestUrl.schemeParams, "\Brand\BrandID")
 
                 If IsNumeric(strBrandID) Then
@@ -77,7 +76,7 @@ Public Class license_register_phone
                     DoResponse(HelpersAutoprov.Enums.ResponseStatus.ERROR_BRAND_NOT_FOUND, requestUrl.LangCode)
                     Exit Sub
                 Else
-                    Dim arrAltBrands() As String = Split(HelpersAutoprov.PhoneParams.GetAprParamValue(prmAPRSchema, "\CompilerValue\License\Wizard\AlternativeBrandIDs"), ";")
+                    Dim arrAltBrands() As String = Split(HelpersAutoprov.PhoneParams.GetAprParamValue(requestUrl.schemeParams, "\CompilerValue\License\Wizard\AlternativeBrandIDs"), ";")
                     Dim lngBrands As New ArrayList
                     lngBrands.Add(lngBrandID)
                     For Each strBrand As String In arrAltBrands
